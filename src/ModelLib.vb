@@ -69,8 +69,8 @@ Public Class ModelLib
             Dim x As Integer
             For x = 1 To 9
                 k(x) = br.ReadUInt32
-                SubmeshHeaders.Read(br)
             Next x
+            SubmeshHeaders.Read(br)
         End Sub
     End Structure
     Public Structure STRUCT_MODEL_SUBMESH_HEADER
@@ -213,10 +213,11 @@ Public Class ModelLib
         Dim modelCount As Integer = modelHeader.Submeshes.count
         ' Slots are used from 1 to modelCount; slot 0 stays empty.
         ReDim modelSubmeshInfo(modelCount)
+        modelHeader.Submeshes.offset = HMTLib.HMTUtility.UMath(HMTLib.HMTUtility.OperandEnum.Subtract, modelHeader.Submeshes.offset, CInt(map.intMagic))
 
         For currentNode As Integer = 1 To modelHeader.Submeshes.count
             'Load the mesh header
-            br.BaseStream.Seek(CLng(modelHeader.Submeshes.offset) + (currentNode * 84), IO.SeekOrigin.Begin)
+            br.BaseStream.Seek(CLng(modelHeader.Submeshes.offset) + ((currentNode - 1) * 84), IO.SeekOrigin.Begin)
             modelSubmeshInfo(currentNode).header.Read(br)
 
             'If the mesh has data
