@@ -75,7 +75,7 @@ Public Class ModelLibTests
     End Sub
 
     <Fact>
-    Public Sub SubmeshHeaderReadTakesItsFieldsFrom104Bytes()
+    Public Sub RecordReadsTakeTheirFieldsWhereTheRecordPutsThem()
         Dim bw As System.IO.BinaryWriter = NewRecord(110)
         Put(bw, 4, CShort(7))
         Put(bw, 72, 36, &H700UI)
