@@ -234,8 +234,8 @@ Public Class ModelLib
                 For x As Integer = 1 To CInt(modelSubmeshInfo(currentNode).header.SubmeshHeaders.count)
                     modelSubmeshInfo(currentNode).Submeshes(x).Read(br)
 
-                    Me.LoadSubMeshes(modelSubmeshInfo(currentNode))
                 Next x
+                Me.LoadSubMeshes(modelSubmeshInfo(currentNode))
             End If
         Next currentNode
 
