@@ -65,10 +65,10 @@ Public Class ModelLib
         Dim unknown() As UInt32
         Dim SubmeshHeaders As CHUNK
         Public Sub Read(ByRef br As System.IO.BinaryReader)
-            Dim k(9) As Object
+            ReDim unknown(9)
             Dim x As Integer
             For x = 1 To 9
-                k(x) = br.ReadUInt32
+                unknown(x) = br.ReadUInt32
             Next x
             SubmeshHeaders.Read(br)
         End Sub
