@@ -213,11 +213,11 @@ Public Class ModelLib
         Dim modelCount As Integer = modelHeader.Submeshes.count
         ' Slots are used from 1 to modelCount; slot 0 stays empty.
         ReDim modelSubmeshInfo(modelCount)
-        modelHeader.Submeshes.offset = HMTLib.HMTUtility.UMath(HMTLib.HMTUtility.OperandEnum.Subtract, modelHeader.Submeshes.offset, CInt(map.intMagic))
+        modelHeader.Submeshes.offset = HMTLib.HMTUtility.UMath(HMTLib.HMTUtility.OperandEnum.Subtract, modelHeader.Submeshes.offset, map.intMagic)
 
         For currentNode As Integer = 1 To modelHeader.Submeshes.count
             'Load the mesh header
-            br.BaseStream.Seek(CLng(modelHeader.Submeshes.offset) + ((currentNode - 1) * 84), IO.SeekOrigin.Begin)
+            br.BaseStream.Seek(modelHeader.Submeshes.offset + ((currentNode - 1) * 84), IO.SeekOrigin.Begin)
             modelSubmeshInfo(currentNode).header.Read(br)
 
             'If the mesh has data
@@ -228,10 +228,10 @@ Public Class ModelLib
                 ReDim modelSubmeshInfo(currentNode).Index(modelSubmeshInfo(currentNode).header.SubmeshHeaders.count)
                 ' Subtracts map.intMagic from the stored offset so the result can be used for
                 ' the seek below.
-                modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset = HMTLib.HMTUtility.UMath(HMTLib.HMTUtility.OperandEnum.Subtract, modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset, CInt(map.intMagic))
+                modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset = HMTLib.HMTUtility.UMath(HMTLib.HMTUtility.OperandEnum.Subtract, modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset, map.intMagic)
                 ReDim modelSubmeshInfo(currentNode).Submeshes(modelSubmeshInfo(currentNode).header.SubmeshHeaders.count)
-                br.BaseStream.Seek(CLng(modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset), IO.SeekOrigin.Begin)
-                For x As Integer = 1 To CInt(modelSubmeshInfo(currentNode).header.SubmeshHeaders.count)
+                br.BaseStream.Seek(modelSubmeshInfo(currentNode).header.SubmeshHeaders.offset, IO.SeekOrigin.Begin)
+                For x As Integer = 1 To modelSubmeshInfo(currentNode).header.SubmeshHeaders.count
                     modelSubmeshInfo(currentNode).Submeshes(x).Read(br)
 
                 Next x
@@ -245,7 +245,7 @@ Public Class ModelLib
     ''' stream length; the product is taken as Long so large counts cannot overflow.
     ''' </summary>
     Private Shared Sub CheckRecordCount(ByVal count As Integer, ByVal recordSize As Long, ByVal stream As System.IO.Stream)
-        If count < 0 OrElse CLng(count) * recordSize > stream.Length Then
+        If count < 0 OrElse count * recordSize > stream.Length Then
             Throw New System.IO.InvalidDataException("Record count " & count & " does not fit in the map file.")
         End If
     End Sub
