@@ -1,5 +1,3 @@
-Imports Xunit
-
 Public Class ModelLibTests
     ' A buffer of &HFF bytes, so that a field read from the wrong place shows
     Private Shared Function NewRecord(ByVal intLength As Integer) As System.IO.BinaryWriter
